@@ -604,6 +604,9 @@ Public Class Form1
             dt.Columns.Add(New DataColumn(C1TrueDBGrid5.Splits(0).DisplayColumns(aa).Name, C1TrueDBGrid5.Splits(0).DisplayColumns(aa).DataColumn.DataType))
 
         Next
+        For Each resultRow As DataRow In C1TrueDBGrid5.Rows
+            dt.Rows.Add(resultRow.ItemArray)
+        Next
         MsgBox(dt.Rows.Count)
 
         Dim dv As DataView = DataTableExtensions.AsDataView(dt)
