@@ -24,7 +24,6 @@ Namespace Global.C1.Win.Input
                 wrap = value
                 If wrap Then
                     Height = Math.Max(Height, ItemHeight * Items.Count + 4)
-                    BringToFront()
                 End If
             End Set
         End Property
