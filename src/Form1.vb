@@ -18,11 +18,12 @@ Public Class Form1
     Private adap As OleDbDataAdapter
     Private Sub Button4_Click(sender As Object, e As EventArgs) Handles Button4.Click
 
-        OpenFileDialog1.InitialDirectory = "C:temp"
+        OpenFileDialog1.InitialDirectory = "C:\temp"
         OpenFileDialog1.Filter = "Excel File (*.xlsx)|*.xlsx"
-        OpenFileDialog1.ShowDialog()
-        TextBox2.Text = OpenFileDialog1.FileName.ToString
-        Button3.Enabled = True
+        If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
+            TextBox2.Text = OpenFileDialog1.FileName.ToString
+            Button3.Enabled = True
+        End If
 
     End Sub
 
@@ -50,28 +51,37 @@ Public Class Form1
 
             If result = DialogResult.Yes Then
                 File.Copy(TextBox2.Text, fileNameD, True)
-                If File.Exists(fileName1) Then
-                    ' RenameFile fails when the target name exists, so the previous Data.xlsx is
-                    ' removed first.
-                    My.Computer.FileSystem.DeleteFile(fileName1)
+                ' A workbook that is itself named Data.xlsx has just been copied over the previous
+                ' one, and is neither removed nor renamed.
+                If String.Compare(fileNameD, fileName1, True) <> 0 Then
+                    If File.Exists(fileName1) Then
+                        ' RenameFile fails when the target name exists, so the previous Data.xlsx is
+                        ' removed first.
+                        My.Computer.FileSystem.DeleteFile(fileName1)
+                    End If
+                    ' Every upload ends up under the fixed name Data.xlsx, which
+                    ' makeDataTableFromSheetNameUpload opens.
+                    My.Computer.FileSystem.RenameFile(fileNameD, "Data.xlsx")
                 End If
-                ' Every upload ends up under the fixed name Data.xlsx, which
-                ' makeDataTableFromSheetNameUpload opens.
-                My.Computer.FileSystem.RenameFile(fileNameD, "Data.xlsx")
 
-                makeDataTableFromSheetNameUpload()
-                loadgrid()
+                ' On an error the message is shown and Nothing returned, and grid 1 keeps its rows.
+                If makeDataTableFromSheetNameUpload() IsNot Nothing Then
+                    loadgrid()
+                End If
 
             End If
         Else
             File.Copy(TextBox2.Text, fileNameD)
-            If File.Exists(fileName1) Then
-                My.Computer.FileSystem.DeleteFile(fileName1)
+            If String.Compare(fileNameD, fileName1, True) <> 0 Then
+                If File.Exists(fileName1) Then
+                    My.Computer.FileSystem.DeleteFile(fileName1)
+                End If
+                My.Computer.FileSystem.RenameFile(fileNameD, "Data.xlsx")
             End If
-            My.Computer.FileSystem.RenameFile(fileNameD, "Data.xlsx")
 
-            makeDataTableFromSheetNameUpload()
-            loadgrid()
+            If makeDataTableFromSheetNameUpload() IsNot Nothing Then
+                loadgrid()
+            End If
 
         End If
 
@@ -85,11 +95,12 @@ Public Class Form1
 
     End Sub
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        OpenFileDialog1.InitialDirectory = "C:temp"
+        OpenFileDialog1.InitialDirectory = "C:\temp"
         OpenFileDialog1.Filter = "Excel File (*.xlsx)|*.xlsx"
-        OpenFileDialog1.ShowDialog()
-        TextBox3.Text = OpenFileDialog1.FileName.ToString
-        Button6.Enabled = True
+        If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
+            TextBox3.Text = OpenFileDialog1.FileName.ToString
+            Button6.Enabled = True
+        End If
     End Sub
     Private Sub Button6_Click(sender As Object, e As EventArgs) Handles Button6.Click
 
@@ -113,43 +124,50 @@ Public Class Form1
 
             If result = DialogResult.Yes Then
                 File.Copy(TextBox3.Text, fileNameA, True)
-                If File.Exists(fileNameB) Then
-                    My.Computer.FileSystem.DeleteFile(fileNameB)
+                If String.Compare(fileNameA, fileNameB, True) <> 0 Then
+                    If File.Exists(fileNameB) Then
+                        My.Computer.FileSystem.DeleteFile(fileNameB)
+                    End If
+                    My.Computer.FileSystem.RenameFile(fileNameA, "DataA.xlsx")
                 End If
-                My.Computer.FileSystem.RenameFile(fileNameA, "DataA.xlsx")
 
-                makeDataTableFromSheetNameUploadA()
-                loadgridA()
+                If makeDataTableFromSheetNameUploadA() IsNot Nothing Then
+                    loadgridA()
+                End If
 
             End If
         Else
             File.Copy(TextBox3.Text, fileNameA)
-            If File.Exists(fileNameB) Then
-                My.Computer.FileSystem.DeleteFile(fileNameB)
+            If String.Compare(fileNameA, fileNameB, True) <> 0 Then
+                If File.Exists(fileNameB) Then
+                    My.Computer.FileSystem.DeleteFile(fileNameB)
+                End If
+                My.Computer.FileSystem.RenameFile(fileNameA, "DataA.xlsx")
             End If
-            My.Computer.FileSystem.RenameFile(fileNameA, "DataA.xlsx")
 
-            makeDataTableFromSheetNameUploadA()
-            loadgridA()
-
-
-            ' The pick list gets each column name that both grids share. Exit For stops after the
-            ' first match, so each grid 1 column is added at most once.
-            For i As Integer = 0 To C1TrueDBGrid1.Splits(0).DisplayColumns.Count - 1
-
-                For a As Integer = 0 To C1TrueDBGrid2.Splits(0).DisplayColumns.Count - 1
-
-                    If C1TrueDBGrid1.Splits(0).DisplayColumns(i).Name = C1TrueDBGrid2.Splits(0).DisplayColumns(a).Name Then
-                        C1MultiSelect1.Items.Add(C1TrueDBGrid1.Splits(0).DisplayColumns(i).Name)
-                        Exit For
-                    End If
-                Next
-            Next
-            C1MultiSelect1.TagWrap = True
+            If makeDataTableFromSheetNameUploadA() IsNot Nothing Then
+                loadgridA()
+            End If
         End If
 
-        ' The result grid takes grid 1's column names and types in display order. The copy loops
-        ' fill rows by this index.
+        ' The pick list is built anew after every upload, from each column name that both grids
+        ' share. Exit For stops after the first match, so each grid 1 column is added at most once.
+        C1MultiSelect1.Items.Clear()
+        For i As Integer = 0 To C1TrueDBGrid1.Splits(0).DisplayColumns.Count - 1
+
+            For a As Integer = 0 To C1TrueDBGrid2.Splits(0).DisplayColumns.Count - 1
+
+                If C1TrueDBGrid1.Splits(0).DisplayColumns(i).Name = C1TrueDBGrid2.Splits(0).DisplayColumns(a).Name Then
+                    C1MultiSelect1.Items.Add(C1TrueDBGrid1.Splits(0).DisplayColumns(i).Name)
+                    Exit For
+                End If
+            Next
+        Next
+        C1MultiSelect1.TagWrap = True
+
+        ' The result grid takes grid 1's column names and types in display order, in place of the
+        ' ones it had. The copy loops fill rows by this index.
+        C1TrueDBGrid5.Columns.Clear()
         For i As Integer = 0 To C1TrueDBGrid1.Splits(0).DisplayColumns.Count - 1
             C1TrueDBGrid5.Columns.Add(New C1DataColumn(C1TrueDBGrid1.Splits(0).DisplayColumns(i).Name, C1TrueDBGrid1.Splits(0).DisplayColumns(i).DataColumn.DataType))
         Next
@@ -190,6 +208,7 @@ Public Class Form1
             ds.Tables(0).WriteXml(Application.StartupPath + "\Data.xml")
             Return ds
         Catch
+            If conn IsNot Nothing Then conn.Close()
             MsgBox(Err.Description)
         End Try
     End Function
@@ -220,6 +239,7 @@ Public Class Form1
 
 
         Catch
+            If conn IsNot Nothing Then conn.Close()
             MsgBox(Err.Description)
         End Try
     End Function
@@ -269,6 +289,8 @@ Public Class Form1
         ' With no schema in the file, ReadXml infers every column as String. The grids, and the
         ' columns copied from them, therefore hold text only.
         ds.ReadXml(filename)
+        ' A sheet without data rows is written as no table at all, and then shows as an empty grid.
+        If ds.Tables.Count = 0 Then ds.Tables.Add()
 
         C1TrueDBGrid1.DataSource = ds.Tables(0)
 
@@ -293,6 +315,7 @@ Public Class Form1
         filename = System.IO.Path.Combine(New String() {Application.StartupPath + "\DataA.xml"})
         ds.Clear()
         ds.ReadXml(filename)
+        If ds.Tables.Count = 0 Then ds.Tables.Add()
 
         C1TrueDBGrid2.DataSource = ds.Tables(0)
 
@@ -482,9 +505,10 @@ Public Class Form1
                     If IsMatch = True Then
 
 
+                        ' Grid 2's cells beyond the result grid's last column are left out.
                         Dim row As datarow = C1TrueDBGrid5.NewRow
 
-                        For k As Integer = 0 To C1TrueDBGrid2.Splits(0).DisplayColumns.Count - 1
+                        For k As Integer = 0 To Math.Min(C1TrueDBGrid2.Splits(0).DisplayColumns.Count, C1TrueDBGrid5.Splits(0).DisplayColumns.Count) - 1
 
                             row(k) = C1TrueDBGrid2.Splits(0).DisplayColumns(k).DataColumn.CellText(i)
                         Next
@@ -500,9 +524,9 @@ Public Class Form1
         If RadioButton2.Checked = True Then  'AND
             For i As Integer = 0 To C1TrueDBGrid1.Splits(0).Rows.Count - 1
                 If C1TrueDBGrid1.Columns(0).CellText(i) <> "" Then
-                    ' IsMatch starts False, so with no columns selected, or no non-blank row on
-                    ' the other side, the row is kept.
-                    Dim IsMatch As Boolean = False
+                    ' IsMatch starts True, so with no columns selected, or no non-blank row on
+                    ' the other side, the row is not kept.
+                    Dim IsMatch As Boolean = True
 
 
                     For j As Integer = 0 To C1TrueDBGrid2.Splits(0).Rows.Count - 1
@@ -548,7 +572,7 @@ Public Class Form1
                 If C1TrueDBGrid2.Columns(0).CellText(i) <> "" Then
 
 
-                    Dim IsMatch As Boolean = False
+                    Dim IsMatch As Boolean = True
 
                     For j As Integer = 0 To C1TrueDBGrid1.Splits(0).Rows.Count - 1
                         If C1TrueDBGrid1.Columns(0).CellText(j) <> "" Then
@@ -578,7 +602,7 @@ Public Class Form1
 
                         Dim row1 As datarow = C1TrueDBGrid5.NewRow
 
-                        For k As Integer = 0 To C1TrueDBGrid2.Splits(0).DisplayColumns.Count - 1
+                        For k As Integer = 0 To Math.Min(C1TrueDBGrid2.Splits(0).DisplayColumns.Count, C1TrueDBGrid5.Splits(0).DisplayColumns.Count) - 1
 
                             row1(k) = C1TrueDBGrid2.Splits(0).DisplayColumns(k).DataColumn.CellText(i)
 

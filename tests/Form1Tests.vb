@@ -24,7 +24,7 @@ Public Class Form1Tests
 
     ''' <summary>Form1 keeps its uploads in the program's folder, here the test host's.</summary>
     Private Shared Sub DeleteUploads()
-        For Each name As String In {"Data.xlsx", "Data.xml", "DataA.xlsx", "DataA.xml"}
+        For Each name As String In {"Data.xlsx", "Data.xml", "DataA.xlsx", "DataA.xml", "NationB.xlsx"}
             File.Delete(Path.Combine(Application.StartupPath, name))
         Next
     End Sub
@@ -34,7 +34,7 @@ Public Class Form1Tests
     End Function
 
     ''' <summary>
-    ''' Runs the action, answers each message box it shows, and returns the boxes' texts.
+    ''' Runs the action, answers each message box or file dialog it shows, and returns the boxes' texts.
     ''' </summary>
     Private Function Answering(answer As DialogResult, action As Action) As List(Of String)
         Dim texts As New List(Of String)
@@ -44,7 +44,8 @@ Public Class Form1Tests
                 Sub()
                     For Each box As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal AndAlso Not answered.Contains(f)).ToList()
                         answered.Add(box)
-                        texts.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
+                        Dim text As FieldInfo = box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                        If text IsNot Nothing Then texts.Add(CStr(text.GetValue(box)))
                         box.DialogResult = answer
                     Next
                 End Sub
@@ -55,10 +56,10 @@ Public Class Form1Tests
     End Function
 
     ''' <summary>What Browse leaves behind once a file is picked, then a click on Upload.</summary>
-    Private Function Upload(textBox As String, button As String, file As String) As List(Of String)
+    Private Function Upload(textBox As String, button As String, file As String, Optional answer As DialogResult = DialogResult.OK) As List(Of String)
         Find(Of TextBox)(textBox).Text = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", file)
         Find(Of Button)(button).Enabled = True
-        Return Answering(DialogResult.OK, AddressOf Find(Of Button)(button).PerformClick)
+        Return Answering(answer, AddressOf Find(Of Button)(button).PerformClick)
     End Function
 
     Private Sub UploadBoth()
@@ -79,10 +80,12 @@ Public Class Form1Tests
     End Function
 
     <Fact>
-    Public Sub MainWindowComesUpWithGrids3To5BoundAndUploadsDisabled()
+    Public Sub MainWindowComesUpWithGrids3To5BoundAndUploadsDisabledUntilAFileIsPicked()
         For Each grid As String In {"C1TrueDBGrid3", "C1TrueDBGrid4", "C1TrueDBGrid5"}
             Assert.IsType(Of DataTable)(Find(Of C1TrueDBGrid)(grid).DataSource)
         Next
+        Answering(DialogResult.Cancel, AddressOf Find(Of Button)("Button4").PerformClick)
+        Answering(DialogResult.Cancel, AddressOf Find(Of Button)("Button1").PerformClick)
         Assert.False(Find(Of Button)("Button3").Enabled)
         Assert.False(Find(Of Button)("Button6").Enabled)
     End Sub
@@ -99,16 +102,34 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub UploadNationBFillsGrid2AndPicksTheSharedColumns()
-        UploadBoth()
+    Public Sub UploadNationBFillsGrid2AndPicksTheSharedColumnsOnReplaceAndReload()
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "NationB.xlsx"), Path.Combine(Application.StartupPath, "NationB.xlsx"))
+        Upload("TextBox2", "Button3", "NationA.xlsx")
 
-        Assert.Equal({"Screw", "Nut", "Gear"}, Shown("C1TrueDBGrid2", "Name"))
-        Assert.Equal({"NSN", "Name"}, Find(Of C1MultiSelect)("C1MultiSelect1").Items.Cast(Of String))
-        Assert.Equal({"NSN", "Name", "Maker"}, Find(Of C1TrueDBGrid)("C1TrueDBGrid5").Splits(0).DisplayColumns.Select(Function(c) c.Name))
+        ' First "Replace File?" answered Yes, then a plain second upload.
+        For Each answer As DialogResult In {DialogResult.Yes, DialogResult.OK}
+            Upload("TextBox3", "Button6", "NationB.xlsx", answer)
+            Assert.Equal({"Screw", "Nut", "Gear"}, Shown("C1TrueDBGrid2", "Name"))
+            Assert.Equal({"NSN", "Name"}, Find(Of C1MultiSelect)("C1MultiSelect1").Items.Cast(Of String))
+            Assert.Equal({"NSN", "Name", "Maker"}, Find(Of C1TrueDBGrid)("C1TrueDBGrid5").Splits(0).DisplayColumns.Select(Function(c) c.Name))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AWorkbookNamedDataXlsxIsUploadedAsItself()
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "Nation A")).FullName
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "NationA.xlsx"), Path.Combine(folder, "Data.xlsx"), True)
+
+        Assert.Empty(Upload("TextBox2", "Button3", Path.Combine(folder, "Data.xlsx")))
+
+        Assert.Equal({"Bolt", "Nut", "Washer", "Gear"}, Shown("C1TrueDBGrid1", "Name"))
     End Sub
 
     <Fact>
     Public Sub AFileThatIsNoWorkbookShowsTheErrorAndKeepsGrid1()
+        Assert.NotEmpty(Assert.Single(Upload("TextBox2", "Button3", "NotAWorkbook.xlsx")))
+        Assert.Null(Find(Of C1TrueDBGrid)("C1TrueDBGrid1").DataSource)
+
         Upload("TextBox2", "Button3", "NationA.xlsx")
 
         Dim messages As List(Of String) = Upload("TextBox2", "Button3", "NotAWorkbook.xlsx")
