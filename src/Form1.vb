@@ -21,7 +21,7 @@ Public Class Form1
         OpenFileDialog1.InitialDirectory = "C:\temp"
         OpenFileDialog1.Filter = "Excel File (*.xlsx)|*.xlsx"
         If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
-            TextBox2.Text = OpenFileDialog1.FileName.ToString
+            TextBox2.Text = OpenFileDialog1.FileName
             Button3.Enabled = True
         End If
 
@@ -34,7 +34,7 @@ Public Class Form1
         fileNameD = Path.Combine(Application.StartupPath, Path.GetFileName(TextBox2.Text))
 
         Dim fileName1 As String
-        fileName1 = Path.Combine(Application.StartupPath, Path.GetFileName("Data.xlsx"))
+        fileName1 = Path.Combine(Application.StartupPath, "Data.xlsx")
 
         Dim Msg1 As String
 
@@ -98,7 +98,7 @@ Public Class Form1
         OpenFileDialog1.InitialDirectory = "C:\temp"
         OpenFileDialog1.Filter = "Excel File (*.xlsx)|*.xlsx"
         If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
-            TextBox3.Text = OpenFileDialog1.FileName.ToString
+            TextBox3.Text = OpenFileDialog1.FileName
             Button6.Enabled = True
         End If
     End Sub
@@ -109,7 +109,7 @@ Public Class Form1
         fileNameA = Path.Combine(Application.StartupPath, Path.GetFileName(TextBox3.Text))
 
         Dim fileNameB As String
-        fileNameB = Path.Combine(Application.StartupPath, Path.GetFileName("DataA.xlsx"))
+        fileNameB = Path.Combine(Application.StartupPath, "DataA.xlsx")
 
         Dim Msg1 As String
 
@@ -185,7 +185,7 @@ Public Class Form1
             'Name of the Excel sheet to Select
             Dim workSheet As String
             'Build the File Path
-            Dim fileName As String = Path.Combine(New String() {Application.StartupPath + "\Data.xlsx"})
+            Dim fileName As String = Application.StartupPath + "\Data.xlsx"
             'Create Connection to Excel work book
             conn = New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0; data source='" + fileName + "';Extended Properties=""Excel 12.0;HDR=YES;IMEX=1"" ")
 
@@ -218,7 +218,7 @@ Public Class Form1
             Dim ds As New DataSet
             Dim workSheet As String
 
-            Dim fileName As String = Path.Combine(New String() {Application.StartupPath + "\DataA.xlsx"})
+            Dim fileName As String = Application.StartupPath + "\DataA.xlsx"
 
             conn = New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0; data source='" + fileName + "';Extended Properties=""Excel 12.0;HDR=YES;IMEX=1"" ")
 
@@ -270,9 +270,8 @@ Public Class Form1
     Private Sub loadgrid()
 
 
-        Dim xd As XDocument = XDocument.Load(Application.StartupPath + "\" & "Data.xml")
-        Dim hiddenNames = (From n In xd.Descendants("NSN")
-                           Select n).ToList()
+        Dim xd As XDocument = XDocument.Load(Application.StartupPath + "\Data.xml")
+        Dim hiddenNames = xd.Descendants("NSN").ToList()
         ' Only a run of 13 consecutive digits is regrouped 4-2-3-4, so "1234567890123" becomes
         ' "1234-56-789-0123". A value that is already hyphenated no longer holds 13 digits in a
         ' row, so loading it again leaves it unchanged.
@@ -280,15 +279,12 @@ Public Class Form1
 
         ' The reformatted XML is written back before the DataSet reads it, so the grid and the
         ' file on disk both show hyphenated stock numbers.
-        xd.Save(Application.StartupPath + "\" & "Data.xml")
+        xd.Save(Application.StartupPath + "\Data.xml")
 
-        Dim filename As String
         Dim ds As New DataSet
-        filename = System.IO.Path.Combine(New String() {Application.StartupPath + "\Data.xml"})
-        ds.Clear()
         ' With no schema in the file, ReadXml infers every column as String. The grids, and the
         ' columns copied from them, therefore hold text only.
-        ds.ReadXml(filename)
+        ds.ReadXml(Application.StartupPath + "\Data.xml")
         ' A sheet without data rows is written as no table at all, and then shows as an empty grid.
         If ds.Tables.Count = 0 Then ds.Tables.Add()
 
@@ -303,18 +299,14 @@ Public Class Form1
 
     End Sub
     Private Sub loadgridA()
-        Dim xd As XDocument = XDocument.Load(Application.StartupPath + "\" & "DataA.xml")
-        Dim hiddenNames = (From n In xd.Descendants("NSN")
-                           Select n).ToList()
+        Dim xd As XDocument = XDocument.Load(Application.StartupPath + "\DataA.xml")
+        Dim hiddenNames = xd.Descendants("NSN").ToList()
         hiddenNames.ForEach(Sub(nsc) nsc.Value = Regex.Replace(nsc.Value, "(\d{4})(\d{2})(\d{3})(\d{4})", "$1-$2-$3-$4"))
 
-        xd.Save(Application.StartupPath + "\" & "DataA.xml")
+        xd.Save(Application.StartupPath + "\DataA.xml")
 
-        Dim filename As String
         Dim ds As New DataSet
-        filename = System.IO.Path.Combine(New String() {Application.StartupPath + "\DataA.xml"})
-        ds.Clear()
-        ds.ReadXml(filename)
+        ds.ReadXml(Application.StartupPath + "\DataA.xml")
         If ds.Tables.Count = 0 Then ds.Tables.Add()
 
         C1TrueDBGrid2.DataSource = ds.Tables(0)
@@ -340,12 +332,12 @@ Public Class Form1
 
                     For j As Integer = 0 To C1TrueDBGrid2.Splits(0).Rows.Count - 1
 
-                        If C1MultiSelect1.SelectedItems(c).Value Is Nothing = False Then
+                        If C1MultiSelect1.SelectedItems(c).Value IsNot Nothing Then
 
 
                             ' Comparison uses display text, so both sides must be formatted the
                             ' same way. Both files pass through the same NSN regroup.
-                            If C1TrueDBGrid1.Columns(C1MultiSelect1.SelectedItems(c).Value.ToString).CellText(i) = C1TrueDBGrid2.Columns(C1MultiSelect1.SelectedItems(c).Value.ToString).CellText(j).ToString Then
+                            If C1TrueDBGrid1.Columns(C1MultiSelect1.SelectedItems(c).Value.ToString).CellText(i) = C1TrueDBGrid2.Columns(C1MultiSelect1.SelectedItems(c).Value.ToString).CellText(j) Then
 
                                 temp(c) = True
                                 Exit For
@@ -408,8 +400,7 @@ Public Class Form1
 
         C1TrueDBGrid3.SetDataBinding()
 
-        Dim columnCount As Integer = C1TrueDBGrid2.Splits(0).DisplayColumns.Count
-        For i As Integer = 0 To columnCount - 1
+        For i As Integer = 0 To C1TrueDBGrid2.Splits(0).DisplayColumns.Count - 1
 
             C1TrueDBGrid5.Columns.Add(New C1DataColumn(C1TrueDBGrid2.Splits(0).DisplayColumns(i).Name, C1TrueDBGrid2.Splits(0).DisplayColumns(0).DataColumn.DataType))
 
@@ -460,7 +451,7 @@ Public Class Form1
 
                         ' Cells are copied by position, so the result grid's columns must follow
                         ' the source grid's column order.
-                        Dim row As datarow = C1TrueDBGrid5.NewRow
+                        Dim row As DataRow = C1TrueDBGrid5.NewRow
 
                         For k As Integer = 0 To C1TrueDBGrid1.Splits(0).DisplayColumns.Count - 1
 
@@ -506,7 +497,7 @@ Public Class Form1
 
 
                         ' Grid 2's cells beyond the result grid's last column are left out.
-                        Dim row As datarow = C1TrueDBGrid5.NewRow
+                        Dim row As DataRow = C1TrueDBGrid5.NewRow
 
                         For k As Integer = 0 To Math.Min(C1TrueDBGrid2.Splits(0).DisplayColumns.Count, C1TrueDBGrid5.Splits(0).DisplayColumns.Count) - 1
 
@@ -556,7 +547,7 @@ Public Class Form1
 
                     Next j
                     If IsMatch = False Then
-                        Dim row1 As datarow = C1TrueDBGrid5.NewRow
+                        Dim row1 As DataRow = C1TrueDBGrid5.NewRow
 
                         For k As Integer = 0 To C1TrueDBGrid1.Splits(0).DisplayColumns.Count - 1
 
@@ -600,7 +591,7 @@ Public Class Form1
                     Next j
                     If IsMatch = False Then
 
-                        Dim row1 As datarow = C1TrueDBGrid5.NewRow
+                        Dim row1 As DataRow = C1TrueDBGrid5.NewRow
 
                         For k As Integer = 0 To Math.Min(C1TrueDBGrid2.Splits(0).DisplayColumns.Count, C1TrueDBGrid5.Splits(0).DisplayColumns.Count) - 1
 
@@ -633,9 +624,7 @@ Public Class Form1
         Next
         MsgBox(dt.Rows.Count)
 
-        Dim dv As DataView = DataTableExtensions.AsDataView(dt)
-
-        C1TrueDBGrid5.DataSource = dv
+        C1TrueDBGrid5.DataSource = DataTableExtensions.AsDataView(dt)
 
     End Sub
 End Class
