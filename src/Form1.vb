@@ -271,11 +271,11 @@ Public Class Form1
 
 
         Dim xd As XDocument = XDocument.Load(Application.StartupPath + "\Data.xml")
-        Dim hiddenNames = xd.Descendants("NSN").ToList()
+        Dim nsnElements = xd.Descendants("NSN").ToList()
         ' Only a run of 13 consecutive digits is regrouped 4-2-3-4, so "1234567890123" becomes
         ' "1234-56-789-0123". A value that is already hyphenated no longer holds 13 digits in a
         ' row, so loading it again leaves it unchanged.
-        hiddenNames.ForEach(Sub(nsc) nsc.Value = Regex.Replace(nsc.Value, "(\d{4})(\d{2})(\d{3})(\d{4})", "$1-$2-$3-$4"))
+        nsnElements.ForEach(Sub(nsn) nsn.Value = Regex.Replace(nsn.Value, "(\d{4})(\d{2})(\d{3})(\d{4})", "$1-$2-$3-$4"))
 
         ' The reformatted XML is written back before the DataSet reads it, so the grid and the
         ' file on disk both show hyphenated stock numbers.
@@ -300,8 +300,8 @@ Public Class Form1
     End Sub
     Private Sub loadgridA()
         Dim xd As XDocument = XDocument.Load(Application.StartupPath + "\DataA.xml")
-        Dim hiddenNames = xd.Descendants("NSN").ToList()
-        hiddenNames.ForEach(Sub(nsc) nsc.Value = Regex.Replace(nsc.Value, "(\d{4})(\d{2})(\d{3})(\d{4})", "$1-$2-$3-$4"))
+        Dim nsnElements = xd.Descendants("NSN").ToList()
+        nsnElements.ForEach(Sub(nsn) nsn.Value = Regex.Replace(nsn.Value, "(\d{4})(\d{2})(\d{3})(\d{4})", "$1-$2-$3-$4"))
 
         xd.Save(Application.StartupPath + "\DataA.xml")
 
@@ -321,14 +321,14 @@ Public Class Form1
 
         ' There is one flag per selected column. With nothing selected the array is empty and the
         ' If below skips the search.
-        Dim temp(C1MultiSelect1.SelectedItems.Count - 1) As Boolean
+        Dim columnMatched(C1MultiSelect1.SelectedItems.Count - 1) As Boolean
 
         If C1MultiSelect1.SelectedItems.Count > 0 Then
 
             For i As Integer = 0 To C1TrueDBGrid1.Splits(0).Rows.Count - 1
 
                 For c As Integer = 0 To C1MultiSelect1.SelectedItems.Count - 1
-                    temp(c) = False
+                    columnMatched(c) = False
 
                     For j As Integer = 0 To C1TrueDBGrid2.Splits(0).Rows.Count - 1
 
@@ -339,7 +339,7 @@ Public Class Form1
                             ' same way. Both files pass through the same NSN regroup.
                             If C1TrueDBGrid1.Columns(C1MultiSelect1.SelectedItems(c).Value.ToString).CellText(i) = C1TrueDBGrid2.Columns(C1MultiSelect1.SelectedItems(c).Value.ToString).CellText(j) Then
 
-                                temp(c) = True
+                                columnMatched(c) = True
                                 Exit For
 
                             End If
@@ -350,15 +350,15 @@ Public Class Form1
                 ' In this AND, each selected column may be satisfied by a different row of grid 2;
                 ' the rows need not be the same partner.
                 If RadioButton2.Checked = True Then
-                    Dim isFalse As Boolean = False
-                    For q As Integer = 0 To temp.Count - 1
-                        If temp(q) = False Then
-                            isFalse = True
+                    Dim anyUnmatched As Boolean = False
+                    For q As Integer = 0 To columnMatched.Count - 1
+                        If columnMatched(q) = False Then
+                            anyUnmatched = True
                             Exit For
                         End If
                     Next q
 
-                    If isFalse = False Then
+                    If anyUnmatched = False Then
                         Dim row As DataRow = C1TrueDBGrid5.NewRow
                         For l As Integer = 0 To C1TrueDBGrid1.Splits(0).DisplayColumns.Count - 1
                             row(l) = C1TrueDBGrid1.Splits(0).DisplayColumns(l).DataColumn.CellText(i)
@@ -369,14 +369,14 @@ Public Class Form1
                 End If
                 ' In this OR, one selected column that matches any row of grid 2 is enough.
                 If RadioButton1.Checked = True Then
-                    Dim isFalse1 As Boolean = True
-                    For q As Integer = 0 To temp.Count - 1
-                        If temp(q) = True Then
-                            isFalse1 = False
+                    Dim noneMatched As Boolean = True
+                    For q As Integer = 0 To columnMatched.Count - 1
+                        If columnMatched(q) = True Then
+                            noneMatched = False
                             Exit For
                         End If
                     Next q
-                    If isFalse1 = False Then
+                    If noneMatched = False Then
                         Dim row As DataRow = C1TrueDBGrid5.NewRow
                         For l As Integer = 0 To C1TrueDBGrid1.Splits(0).DisplayColumns.Count - 1
                             row(l) = C1TrueDBGrid1.Splits(0).DisplayColumns(l).DataColumn.CellText(i)
